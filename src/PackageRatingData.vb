@@ -75,11 +75,11 @@ Friend Class PackageRatingData
   ''' stored trimmed as it is.
   ''' </summary>
   Private Sub FormatZip(ByRef Value As String, ByRef Target As String)
-    If ShippingUtilities.IsZipPlusFour(Value) Then
+    If ShippingUtilities.IsZipPlus4Hyphenated(Value) Then
       Target = ShippingUtilities.ExtractFiveDigitZip(Value)
-    ElseIf ShippingUtilities.IsNineDigitZip(Value) Then
+    ElseIf ShippingUtilities.IsZipPlus4(Value) Then
       Target = ShippingUtilities.ExtractFiveDigitZip(Value)
-    ElseIf ShippingUtilities.IsFiveDigitZip(Value) Then
+    ElseIf ShippingUtilities.IsValidFormatBasicZipCode(Value) Then
       Target = ShippingUtilities.ExtractFiveDigitZip(Value)
     Else
       Target = Value.Trim

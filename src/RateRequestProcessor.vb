@@ -110,7 +110,7 @@ Friend Class RateRequestProcessor
 
 			For i As Integer = 0 To arrRatingRecords.Length - 1
 				objResponse.PackageList(i) = New Package
-				objResponse.PackageList(i)._ratingData = arrRatingRecords(i).RatingData.GetCopy
+				objResponse.PackageList(i)._ratingData = arrRatingRecords(i).RatingData.Clone
 				objResponse.PackageList(i)._processedSuccessfully = False
 			Next
 		End If
@@ -315,7 +315,7 @@ Friend Class RateRequestProcessor
 
 							' Get the originating package information back from the response
 							' since the error has occurred
-							objResponse.PackageList(i)._ratingData = arrRatingRecords(i).RatingData.GetCopy
+							objResponse.PackageList(i)._ratingData = arrRatingRecords(i).RatingData.Clone
 						Else
 							' Populate original values
 							' Origin ZIP
