@@ -87,8 +87,8 @@ Public Module RateServer
   ''' Answers the request line "GET url HTTP/1.1" from the API and XML values of its query.
   ''' </summary>
   Private Function Reply(ByVal requestLine As String) As XElement
-    Dim url As String = If(requestLine, "").Split(" "c).ElementAtOrDefault(1)
-    Dim query = Web.HttpUtility.ParseQueryString(If(url, "").Substring(If(url, "").IndexOf("?"c) + 1))
+    Dim url As String = If(If(requestLine, "").Split(" "c).ElementAtOrDefault(1), "")
+    Dim query = Web.HttpUtility.ParseQueryString(url.Substring(url.IndexOf("?"c) + 1))
     Dim api As String = query("API")
     If api <> "RateV2" AndAlso api <> "IntlRate" Then Return Fault("API " & api & " is not served here.")
 
@@ -124,7 +124,8 @@ Public Module RateServer
 
   ''' <summary>
   ''' One RateV2 Package: its zone from the two ZIPs and a Postage for each service asked that
-  ''' takes its weight (ALL asks for every service).
+  ''' takes its weight (ALL asks for every service). A service asked for that can't take it,
+  ''' such as FIRST CLASS over 13 oz, gets an Error.
   ''' </summary>
   Private Function RateDomestic(ByVal package As XElement) As XElement
     Dim fromZip As String = package.<ZipOrigination>.Value
@@ -133,10 +134,9 @@ Public Module RateServer
     Dim weight As Integer = Ounces(package)
     If Not IsFiveDigits(fromZip) OrElse Not IsFiveDigits(toZip) Then Return PackageFault(package, "A ZIP Code must have five digits.")
     If weight <= 0 OrElse weight > 70 * 16 Then Return PackageFault(package, "The weight must be over 0 and at most 70 pounds.")
-    If service = "FIRST CLASS" AndAlso weight > 13 Then Return PackageFault(package, "First-Class Mail takes at most 13 ounces.")
 
     Dim taken = DomesticServices.Where(Function(s) (service = "ALL" OrElse s.Name = service) AndAlso weight <= s.MaxOunces).ToArray()
-    If taken.Length = 0 Then Return PackageFault(package, "No service " & service & " takes this package.")
+    If taken.Length = 0 Then Return PackageFault(package, "No service " & service & " takes a package of " & weight & " ounces.")
 
     ' Zone 1 within one three-digit prefix, then one zone more per 100 between the prefixes, up to 8.
     Dim distance As Integer = Math.Abs(CInt(fromZip.Substring(0, 3)) - CInt(toZip.Substring(0, 3)))
