@@ -251,7 +251,7 @@ Friend Class InternationalRatingClient
     ''' Pairs the i-th valid record with the i-th Package node of the reply, counting only valid
     ''' records. Placeholders get an error entry and use up no node. Any exception sets IsError, and
     ''' the caller then discards the whole result. Examples are fewer nodes than valid records, so
-    ''' that Item returns Nothing, or a value CDec cannot convert.
+    ''' that Item returns Nothing, or a value Decimal.Parse cannot convert.
     ''' </summary>
     Private Sub GetInternationalRatingResponse(ByVal Packages() As InternationalRatingRecord, _
                                                ByVal TransactionObject As TransactionStatus, _
@@ -378,11 +378,11 @@ Friend Class InternationalRatingClient
                                     End If
                                 End If
 
-                                ' A Postage value CDec cannot convert throws and fails the whole
-                                ' transaction through the Catch below.
+                                ' A Postage value Decimal.Parse cannot convert throws and fails the
+                                ' whole transaction through the Catch below.
                                 If lclResponseNode.SelectNodes("./Postage").Count <> 0 Then
                                     Response._packages(lclPackageCount).RatingDetailList(lclDetailCount).PostageValue = _
-                                        CDec(lclResponseNode.SelectSingleNode("./Postage").InnerText.Trim)
+                                        Decimal.Parse(lclResponseNode.SelectSingleNode("./Postage").InnerText.Trim, Globalization.CultureInfo.InvariantCulture)
                                 End If
 
                                 If lclResponseNode.SelectNodes("./SvcCommitments").Count <> 0 Then
@@ -402,7 +402,7 @@ Friend Class InternationalRatingClient
 
                                 If lclResponseNode.SelectNodes("./MaxWeight").Count <> 0 Then
                                     Response._packages(lclPackageCount).RatingDetailList(lclDetailCount).MaxWeightValue = _
-                                        CDec(lclResponseNode.SelectSingleNode("./MaxWeight").InnerText.Trim)
+                                        Decimal.Parse(lclResponseNode.SelectSingleNode("./MaxWeight").InnerText.Trim, Globalization.CultureInfo.InvariantCulture)
                                 End If
 
                             Next

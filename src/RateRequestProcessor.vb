@@ -388,9 +388,9 @@ Friend Class RateRequestProcessor
 									objResponse.PackageList(i)._ratingDetails(iPostageIndex).MailService = nodPack.SelectSingleNode("./MailService").InnerText.Trim.ToUpper
 								End If
 								If nodPack.SelectNodes("./Rate").Count <> 0 Then
-									' A non-numeric Rate makes CDec throw, which fails the
+									' A non-numeric Rate makes Decimal.Parse throw, which fails the
 									' whole transaction through the catch below.
-									objResponse.PackageList(i)._ratingDetails(iPostageIndex).Rate = CDec(nodPack.SelectSingleNode("./Rate").InnerText.Trim.ToUpper)
+									objResponse.PackageList(i)._ratingDetails(iPostageIndex).Rate = Decimal.Parse(nodPack.SelectSingleNode("./Rate").InnerText.Trim.ToUpper, Globalization.CultureInfo.InvariantCulture)
 								End If
 							Next
 						End If

@@ -204,8 +204,9 @@ Module ShippingUtilities
                 ' With no resolver, LoadXml does not fetch external DTDs or entities named in the
                 ' reply.
                 TransactionObject.XMLResponse.XmlResolver = Nothing
-                TransactionObject.XMLResponse.LoadXml(lclWebResponseStream.ReadToEnd)
-                lclWebResponseStream.Close()
+                Using lclWebResponseStream
+                    TransactionObject.XMLResponse.LoadXml(lclWebResponseStream.ReadToEnd)
+                End Using
 
             Catch lclException As Exception
 
@@ -218,8 +219,8 @@ Module ShippingUtilities
     End Sub
 
     ''' <summary>
-    ''' POSTs ResponseBuilder's text to URL as form data. ContentLength is the character count, so
-    ''' the body must be ASCII-only for it to equal the UTF-8 bytes the StreamWriter writes.
+    ''' POSTs ResponseBuilder's text to URL as form data. ContentLength is the count of the UTF-8
+    ''' bytes the StreamWriter writes.
     ''' </summary>
     Friend Sub PostUpsRequest(ByVal TransactionObject As TransactionStatus, ByVal URL As String)
         'performs a POST to UPS - returning either a response or an Error Message
@@ -236,7 +237,7 @@ Module ShippingUtilities
                 lclWebRequest = System.Net.WebRequest.Create(URL)
                 lclWebRequest.Timeout = TimeoutMilliseconds
                 lclWebRequest.Method = "POST"
-                lclWebRequest.ContentLength = CInt(TransactionObject.ResponseBuilder.ToString.Length)
+                lclWebRequest.ContentLength = Text.Encoding.UTF8.GetByteCount(TransactionObject.ResponseBuilder.ToString)
                 lclWebRequest.ContentType = "application/x-www-form-urlencoded"
 
                 If Proxy.ProxyEnabled Then
@@ -259,13 +260,15 @@ Module ShippingUtilities
                 End If
 
                 lclStreamWriter = New System.IO.StreamWriter(lclWebRequest.GetRequestStream())
-                lclStreamWriter.Write(TransactionObject.ResponseBuilder.ToString)
-                lclStreamWriter.Close()
+                Using lclStreamWriter
+                    lclStreamWriter.Write(TransactionObject.ResponseBuilder.ToString)
+                End Using
 
                 lclWebResponseStream = New System.IO.StreamReader(lclWebRequest.GetResponse.GetResponseStream)
                 TransactionObject.XMLResponse.XmlResolver = Nothing
-                TransactionObject.XMLResponse.LoadXml(lclWebResponseStream.ReadToEnd)
-                lclWebResponseStream.Close()
+                Using lclWebResponseStream
+                    TransactionObject.XMLResponse.LoadXml(lclWebResponseStream.ReadToEnd)
+                End Using
 
             Catch lclException As Exception
 
@@ -297,7 +300,7 @@ Module ShippingUtilities
                 lclWebRequest = System.Net.WebRequest.Create(URL)
                 lclWebRequest.Timeout = TimeoutMilliseconds
                 lclWebRequest.Method = "POST"
-                lclWebRequest.ContentLength = CInt(TransactionObject.ResponseBuilder.ToString.Length)
+                lclWebRequest.ContentLength = Text.Encoding.UTF8.GetByteCount(TransactionObject.ResponseBuilder.ToString)
                 lclWebRequest.ContentType = "application/x-www-form-urlencoded"
 
                 If Proxy.ProxyEnabled Then
@@ -320,13 +323,15 @@ Module ShippingUtilities
                 End If
 
                 lclStreamWriter = New System.IO.StreamWriter(lclWebRequest.GetRequestStream())
-                lclStreamWriter.Write(TransactionObject.ResponseBuilder.ToString)
-                lclStreamWriter.Close()
+                Using lclStreamWriter
+                    lclStreamWriter.Write(TransactionObject.ResponseBuilder.ToString)
+                End Using
 
                 lclWebResponseStream = New System.IO.StreamReader(lclWebRequest.GetResponse.GetResponseStream)
                 TransactionObject.XMLResponse.XmlResolver = Nothing
-                TransactionObject.XMLResponse.LoadXml(lclWebResponseStream.ReadToEnd)
-                lclWebResponseStream.Close()
+                Using lclWebResponseStream
+                    TransactionObject.XMLResponse.LoadXml(lclWebResponseStream.ReadToEnd)
+                End Using
 
             Catch lclException As Exception
 
@@ -358,11 +363,11 @@ Module ShippingUtilities
             Return ""
         End If
 
-        Data = Data.Replace("&amp;", "&")
         Data = Data.Replace("&lt;", "<")
         Data = Data.Replace("&gt;", ">")
         Data = Data.Replace("&apos;", "'")
         Data = Data.Replace("&quot;", """")
+        Data = Data.Replace("&amp;", "&")
 
         Return Data
 

@@ -19,6 +19,7 @@ Public Class RatingTests
     Dim detail As DomesticRatingDetail = Assert.Single(package.RatingDetails)
     Assert.Equal(reply.<Postage>.<MailService>.Value.ToUpper, detail.ServiceDescription)
     Assert.Equal(CDbl(reply.<Postage>.<Rate>.Value), detail.Postage)
+    Assert.Equal(detail.Postage, UnderCommaCulture(Function() UnlockedService().DomesticRateRequest(record)).PackageData(0).RatingDetails(0).Postage)
   End Sub
 
   <Fact>
@@ -52,6 +53,8 @@ Public Class RatingTests
     Assert.Equal(reply.<Prohibitions>.Value, package.Prohibitions)
     Assert.Equal(reply.<Service>.Select(Function(s) s.<SvcDescription>.Value), package.RatingDetails.Select(Function(d) d.ServiceDescription))
     Assert.Equal(reply.<Service>.Select(Function(s) CDbl(s.<Postage>.Value)), package.RatingDetails.Select(Function(d) d.Postage))
+    Dim commaReply As InternationalRatingResponse = UnderCommaCulture(Function() UnlockedService().InternationalRateRequest(International("albania")))
+    Assert.Equal(package.RatingDetails.Select(Function(d) d.Postage), commaReply.PackageData(0).RatingDetails.Select(Function(d) d.Postage))
   End Sub
 
   <Fact>

@@ -22,6 +22,19 @@ Friend Module StandIn
     Return service
   End Function
 
+  ''' <summary>
+  ''' Runs a request under a culture whose decimal separator is a comma, as a caller's process may.
+  ''' </summary>
+  Friend Function UnderCommaCulture(Of T)(ByVal request As Func(Of T)) As T
+    Dim original As CultureInfo = CultureInfo.CurrentCulture
+    CultureInfo.CurrentCulture = New CultureInfo("de-DE")
+    Try
+      Return request()
+    Finally
+      CultureInfo.CurrentCulture = original
+    End Try
+  End Function
+
   Friend Function Domestic(ByVal fromZip As String, ByVal toZip As String, Optional ByVal pounds As Integer = 2) As DomesticRatingRecord
     Return New DomesticRatingRecord With {.ShipFromZip = fromZip, .ConsigneeZip = toZip, .WeightInPounds = pounds}
   End Function
