@@ -48,7 +48,7 @@ Friend Class InternationalRatingClient
     End Sub
 
     ''' <summary>
-    ''' Writes the service URL followed by the request XML into ResponseBuilder. FetchUspsResponse
+    ''' Writes the service URL followed by the request XML into RequestBuilder. FetchUspsResponse
     ''' later sends that whole text as the request URL. UseTestEnvironment picks the endpoint.
     ''' </summary>
     Private Sub GetInternationalRatingRequest(ByVal TransactionObject As TransactionStatus, _
@@ -59,13 +59,13 @@ Friend Class InternationalRatingClient
 
         'SET REQUEST URL FOLLOWING USPS METHODOLOGY
         If UseTestEnvironment Then
-            TransactionObject.ResponseBuilder.Append(TESTING_URL)
+            TransactionObject.RequestBuilder.Append(TESTING_URL)
         Else
-            TransactionObject.ResponseBuilder.Append(PRODUCTION_URL)
+            TransactionObject.RequestBuilder.Append(PRODUCTION_URL)
         End If
 
         'SET UP INITIAL USPS REQUEST
-        TransactionObject.ResponseBuilder.Append("<IntlRateRequest USERID=""" & Authorization.USPSUserID & """>" & vbCrLf)
+        TransactionObject.RequestBuilder.Append("<IntlRateRequest USERID=""" & Authorization.USPSUserID & """>" & vbCrLf)
 
         'ADD PACKAGES TO REQUEST DATA
         For index = 0 To Packages.Length - 1
@@ -73,30 +73,30 @@ Friend Class InternationalRatingClient
             ' records 0 and 2 go out as "0" and "2". The reply parser never reads these IDs and
             ' relies on reply order matching the order of valid records.
             If Packages(index).ValidityFlag Then
-                TransactionObject.ResponseBuilder.Append("<Package ID=""" & index.ToString & """>")
-                TransactionObject.ResponseBuilder.Append("<Pounds>" & Packages(index).WeightInPounds.ToString & _
+                TransactionObject.RequestBuilder.Append("<Package ID=""" & index.ToString & """>")
+                TransactionObject.RequestBuilder.Append("<Pounds>" & Packages(index).WeightInPounds.ToString & _
                                             "</Pounds>")
-                TransactionObject.ResponseBuilder.Append("<Ounces>" & Packages(index).WeightInOunces.ToString & _
+                TransactionObject.RequestBuilder.Append("<Ounces>" & Packages(index).WeightInOunces.ToString & _
                                             "</Ounces>")
-                TransactionObject.ResponseBuilder.Append("<MailType>")
+                TransactionObject.RequestBuilder.Append("<MailType>")
                 Select Case Packages(index).MailType
                     Case USPSRatingService.MailTypes.Envelope
-                        TransactionObject.ResponseBuilder.Append("Envelope")
+                        TransactionObject.RequestBuilder.Append("Envelope")
                     Case USPSRatingService.MailTypes.MatterForTheBlind
-                        TransactionObject.ResponseBuilder.Append("Matter for the Blind")
+                        TransactionObject.RequestBuilder.Append("Matter for the Blind")
                     Case USPSRatingService.MailTypes.Package
-                        TransactionObject.ResponseBuilder.Append("Package")
+                        TransactionObject.RequestBuilder.Append("Package")
                     ' Any mail type not listed above, including an unknown enum value, is sent as
                     ' postcards or aerogrammes.
                     Case Else
-                        TransactionObject.ResponseBuilder.Append("Postcards or Aerogrammes")
+                        TransactionObject.RequestBuilder.Append("Postcards or Aerogrammes")
                 End Select
-                TransactionObject.ResponseBuilder.Append("</MailType>")
-                TransactionObject.ResponseBuilder.Append("<Country>" & Packages(index).Country & "</Country>")
-                TransactionObject.ResponseBuilder.Append("</Package>")
+                TransactionObject.RequestBuilder.Append("</MailType>")
+                TransactionObject.RequestBuilder.Append("<Country>" & Packages(index).Country & "</Country>")
+                TransactionObject.RequestBuilder.Append("</Package>")
             End If
         Next
-        TransactionObject.ResponseBuilder.Append("</IntlRateRequest>")
+        TransactionObject.RequestBuilder.Append("</IntlRateRequest>")
 
     End Sub
 
@@ -238,7 +238,7 @@ Friend Class InternationalRatingClient
         End If
 
         'ADD THE REQUEST AND RESPONSE PROPERTIES
-        lclResponse._requestXml = TransactionObject.ResponseBuilder.ToString
+        lclResponse._requestXml = TransactionObject.RequestBuilder.ToString
         ' After a communication failure XMLResponse is an empty document, so this is "".
         lclResponse._responseXml = TransactionObject.XMLResponse.OuterXml
 

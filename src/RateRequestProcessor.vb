@@ -77,7 +77,7 @@ Friend Class RateRequestProcessor
 		End If
 
 		' Assign transactional data
-		objResponse.RequestXmlText = objTransactionData.ResponseBuilder.ToString
+		objResponse.RequestXmlText = objTransactionData.RequestBuilder.ToString
 		objResponse.ResponseXmlText = objTransactionData.XMLResponse.OuterXml
 		Return objResponse
 
@@ -134,13 +134,13 @@ Friend Class RateRequestProcessor
 		If blnTestMode Then
 			' The request XML is appended straight after the XML= parameter, so the builder
 			' ends up holding the full request URL.
-			objTransactionData.ResponseBuilder.Append(c_strTestURL)
+			objTransactionData.RequestBuilder.Append(c_strTestURL)
 		Else
-			objTransactionData.ResponseBuilder.Append(c_strProdURL)
+			objTransactionData.RequestBuilder.Append(c_strProdURL)
 		End If
 
 		' Add the header
-		objTransactionData.ResponseBuilder.Append("<RateV2Request USERID=" & Chr(34) & objUSPSApp.USPSUserID & Chr(34) & ">" & vbNewLine)
+		objTransactionData.RequestBuilder.Append("<RateV2Request USERID=" & Chr(34) & objUSPSApp.USPSUserID & Chr(34) & ">" & vbNewLine)
 
 		' Add the packages 
 		For i As Integer = 0 To arrRatingRecords.Length - 1
@@ -151,49 +151,49 @@ Friend Class RateRequestProcessor
 				' The ID is the index in the trimmed array, so it has gaps where placeholder
 				' records were skipped. For example, if records 0 and 2 are valid, the IDs
 				' sent are "0" and "2". ExtractResponse never reads this ID back.
-				objTransactionData.ResponseBuilder.Append("<Package ID=" & Chr(34) & CStr(i) & Chr(34) & ">")
+				objTransactionData.RequestBuilder.Append("<Package ID=" & Chr(34) & CStr(i) & Chr(34) & ">")
 				Select Case arrRatingRecords(i).Service
 					Case USPSRatingService.Services.FirstClassMail
-						objTransactionData.ResponseBuilder.Append("<Service>FIRST CLASS</Service>")
+						objTransactionData.RequestBuilder.Append("<Service>FIRST CLASS</Service>")
 					Case USPSRatingService.Services.PriorityMail
-						objTransactionData.ResponseBuilder.Append("<Service>PRIORITY</Service>")
+						objTransactionData.RequestBuilder.Append("<Service>PRIORITY</Service>")
 					Case USPSRatingService.Services.ExpressMail
-						objTransactionData.ResponseBuilder.Append("<Service>EXPRESS</Service>")
+						objTransactionData.RequestBuilder.Append("<Service>EXPRESS</Service>")
 					Case USPSRatingService.Services.BoundPrintedMatter
-						objTransactionData.ResponseBuilder.Append("<Service>BPM</Service>")
+						objTransactionData.RequestBuilder.Append("<Service>BPM</Service>")
 					Case USPSRatingService.Services.LibraryMail
-						objTransactionData.ResponseBuilder.Append("<Service>LIBRARY</Service>")
+						objTransactionData.RequestBuilder.Append("<Service>LIBRARY</Service>")
 					Case USPSRatingService.Services.MediaMail
-						objTransactionData.ResponseBuilder.Append("<Service>MEDIA</Service>")
+						objTransactionData.RequestBuilder.Append("<Service>MEDIA</Service>")
 					Case USPSRatingService.Services.ParcelPost
-						objTransactionData.ResponseBuilder.Append("<Service>PARCEL</Service>")
+						objTransactionData.RequestBuilder.Append("<Service>PARCEL</Service>")
 					' This covers Services.All and any value not listed above.
 					Case Else
-						objTransactionData.ResponseBuilder.Append("<Service>ALL</Service>")
+						objTransactionData.RequestBuilder.Append("<Service>ALL</Service>")
 				End Select
-				objTransactionData.ResponseBuilder.Append("<ZipOrigination>" & arrRatingRecords(i).ShipFromZip & "</ZipOrigination>")
-				objTransactionData.ResponseBuilder.Append("<ZipDestination>" & arrRatingRecords(i).ConsigneeZip & "</ZipDestination>")
-				objTransactionData.ResponseBuilder.Append("<Pounds>" & CStr(arrRatingRecords(i).WeightInPounds) & "</Pounds>")
-				objTransactionData.ResponseBuilder.Append("<Ounces>" & CStr(arrRatingRecords(i).WeightInOunces) & "</Ounces>")
+				objTransactionData.RequestBuilder.Append("<ZipOrigination>" & arrRatingRecords(i).ShipFromZip & "</ZipOrigination>")
+				objTransactionData.RequestBuilder.Append("<ZipDestination>" & arrRatingRecords(i).ConsigneeZip & "</ZipDestination>")
+				objTransactionData.RequestBuilder.Append("<Pounds>" & CStr(arrRatingRecords(i).WeightInPounds) & "</Pounds>")
+				objTransactionData.RequestBuilder.Append("<Ounces>" & CStr(arrRatingRecords(i).WeightInOunces) & "</Ounces>")
 				' Only the two flat-rate types produce a Container element. Any other
 				' container type omits the element.
 				Select Case arrRatingRecords(i).ContainerType
 					Case USPSRatingService.ContainerTypes.FlatRateBox
-						objTransactionData.ResponseBuilder.Append("<Container>Flat Rate Box</Container>")
+						objTransactionData.RequestBuilder.Append("<Container>Flat Rate Box</Container>")
 					Case USPSRatingService.ContainerTypes.FlatRateEnvelope
-						objTransactionData.ResponseBuilder.Append("<Container>Flat Rate Envelope</Container>")
+						objTransactionData.RequestBuilder.Append("<Container>Flat Rate Envelope</Container>")
 				End Select
-				objTransactionData.ResponseBuilder.Append("<Size>" & arrRatingRecords(i).PackageSize.ToString & "</Size>")
+				objTransactionData.RequestBuilder.Append("<Size>" & arrRatingRecords(i).PackageSize.ToString & "</Size>")
 				' Machinable is sent only for All or ParcelPost requests, as the upper-cased
 				' text of MachinableFlag.
 				If arrRatingRecords(i).Service = USPSRatingService.Services.All OrElse _
 				 arrRatingRecords(i).Service = USPSRatingService.Services.ParcelPost Then
-					objTransactionData.ResponseBuilder.Append("<Machinable>" & arrRatingRecords(i).MachinableFlag.ToString.ToUpper & "</Machinable>")
+					objTransactionData.RequestBuilder.Append("<Machinable>" & arrRatingRecords(i).MachinableFlag.ToString.ToUpper & "</Machinable>")
 				End If
-				objTransactionData.ResponseBuilder.Append("</Package>")
+				objTransactionData.RequestBuilder.Append("</Package>")
 			End If
 		Next
-		objTransactionData.ResponseBuilder.Append("</RateV2Request>")
+		objTransactionData.RequestBuilder.Append("</RateV2Request>")
 
 	End Sub
 

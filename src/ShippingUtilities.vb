@@ -159,7 +159,7 @@ Module ShippingUtilities
     End Function
 
     ''' <summary>
-    ''' Sends ResponseBuilder's text as the request URL, so the request XML travels in the query
+    ''' Sends RequestBuilder's text as the request URL, so the request XML travels in the query
     ''' string. Any failure sets IsError and replaces XMLResponse with an empty document. Such
     ''' failures include a timeout, an HTTP error status (GetResponse throws) or a reply that is not
     ''' XML. Does nothing if IsError is already set.
@@ -176,7 +176,7 @@ Module ShippingUtilities
             Try
 
 
-                lclWebRequest = System.Net.WebRequest.Create(TransactionObject.ResponseBuilder.ToString)
+                lclWebRequest = System.Net.WebRequest.Create(TransactionObject.RequestBuilder.ToString)
                 lclWebRequest.Timeout = TimeoutMilliseconds
 
                 ' When the proxy is enabled, credentials are always attached, even with an empty
@@ -219,7 +219,7 @@ Module ShippingUtilities
     End Sub
 
     ''' <summary>
-    ''' POSTs ResponseBuilder's text to URL as form data. ContentLength is the count of the UTF-8
+    ''' POSTs RequestBuilder's text to URL as form data. ContentLength is the count of the UTF-8
     ''' bytes the StreamWriter writes.
     ''' </summary>
     Friend Sub PostUpsRequest(ByVal TransactionObject As TransactionStatus, ByVal URL As String)
@@ -237,7 +237,7 @@ Module ShippingUtilities
                 lclWebRequest = System.Net.WebRequest.Create(URL)
                 lclWebRequest.Timeout = TimeoutMilliseconds
                 lclWebRequest.Method = "POST"
-                lclWebRequest.ContentLength = Text.Encoding.UTF8.GetByteCount(TransactionObject.ResponseBuilder.ToString)
+                lclWebRequest.ContentLength = Text.Encoding.UTF8.GetByteCount(TransactionObject.RequestBuilder.ToString)
                 lclWebRequest.ContentType = "application/x-www-form-urlencoded"
 
                 If Proxy.ProxyEnabled Then
@@ -261,7 +261,7 @@ Module ShippingUtilities
 
                 lclStreamWriter = New System.IO.StreamWriter(lclWebRequest.GetRequestStream())
                 Using lclStreamWriter
-                    lclStreamWriter.Write(TransactionObject.ResponseBuilder.ToString)
+                    lclStreamWriter.Write(TransactionObject.RequestBuilder.ToString)
                 End Using
 
                 lclWebResponseStream = New System.IO.StreamReader(lclWebRequest.GetResponse.GetResponseStream)
@@ -300,7 +300,7 @@ Module ShippingUtilities
                 lclWebRequest = System.Net.WebRequest.Create(URL)
                 lclWebRequest.Timeout = TimeoutMilliseconds
                 lclWebRequest.Method = "POST"
-                lclWebRequest.ContentLength = Text.Encoding.UTF8.GetByteCount(TransactionObject.ResponseBuilder.ToString)
+                lclWebRequest.ContentLength = Text.Encoding.UTF8.GetByteCount(TransactionObject.RequestBuilder.ToString)
                 lclWebRequest.ContentType = "application/x-www-form-urlencoded"
 
                 If Proxy.ProxyEnabled Then
@@ -324,7 +324,7 @@ Module ShippingUtilities
 
                 lclStreamWriter = New System.IO.StreamWriter(lclWebRequest.GetRequestStream())
                 Using lclStreamWriter
-                    lclStreamWriter.Write(TransactionObject.ResponseBuilder.ToString)
+                    lclStreamWriter.Write(TransactionObject.RequestBuilder.ToString)
                 End Using
 
                 lclWebResponseStream = New System.IO.StreamReader(lclWebRequest.GetResponse.GetResponseStream)

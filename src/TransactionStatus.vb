@@ -6,7 +6,7 @@ Imports System.Xml
 #Region "Response Class"
 ''' <summary>
 ''' Outcome of one service call: error flag, error code and message, the parsed response document,
-''' and a builder for the response text.
+''' and a builder for the request text.
 ''' </summary>
 Friend Class TransactionStatus
 
@@ -79,7 +79,7 @@ Friend Class TransactionStatus
     End Set
   End Property
 
-  Public Property ResponseBuilder() As System.Text.StringBuilder
+  Public Property RequestBuilder() As System.Text.StringBuilder
     Get
       Return mobjSB
     End Get
