@@ -29,7 +29,7 @@ Public Class DomesticRatingRecord
         End Set
     End Property
 
-    Friend Sub ResetRating()
+    Friend Sub NormalizeZips()
         RatingData.NormalizeZips()
     End Sub
 

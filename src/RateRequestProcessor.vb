@@ -232,7 +232,7 @@ Friend Class RateRequestProcessor
 				validFlagCount += 1
 			Else
 				arrWorkingCopy(i) = arrRatingRecords(i).CloneRecord
-				arrWorkingCopy(i).ResetRating()
+				arrWorkingCopy(i).NormalizeZips()
 				arrWorkingCopy(i).ValidityFlag = True
 			End If
 		Next
