@@ -206,7 +206,7 @@ Friend Class RateRequestProcessor
 	''' <returns>Boolean indicating validity of at least one rating record</returns>
 	''' ---------------------------------------------------------------------------------------------------------------
 	Private Function CopyArray(ByRef arrRatingRecords As DomesticRatingRecord()) As Boolean
-		Dim validFlagCount As Integer = 0
+		Dim invalidRecordCount As Integer = 0
 
 		' Check to see if the # of dimensions of the array exceeds the maximum allowed
 		' If so, truncate the array after the limit
@@ -229,7 +229,7 @@ Friend Class RateRequestProcessor
 			If IsNothing(arrRatingRecords(i)) OrElse Not arrRatingRecords(i).IsRatable Then
 				arrWorkingCopy(i) = New DomesticRatingRecord
 				arrWorkingCopy(i).ValidityFlag = False
-				validFlagCount += 1
+				invalidRecordCount += 1
 			Else
 				arrWorkingCopy(i) = arrRatingRecords(i).CloneRecord
 				arrWorkingCopy(i).NormalizeZips()
@@ -241,7 +241,7 @@ Friend Class RateRequestProcessor
 		arrRatingRecords = arrWorkingCopy
 		' Returns True only if at least one record is valid. For example, 3 records that are
 		' all invalid give a count of 3, which equals the length of 3, so the result is False.
-		Return Not (validFlagCount = arrWorkingCopy.Length)
+		Return Not (invalidRecordCount = arrWorkingCopy.Length)
 
 	End Function
 
