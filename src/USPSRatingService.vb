@@ -101,27 +101,27 @@ Option Explicit On
   ''' </summary>
   Public Function PreDefinedTestRequestInternationalRate1() As InternationalRatingResponse
 
-    Dim objInternationlRatingRecord As New InternationalRatingRecord
-    objInternationlRatingRecord.WeightInPounds = 2
-    objInternationlRatingRecord.MailType = MailTypes.Package
+    Dim objInternationalRatingRecord As New InternationalRatingRecord
+    objInternationalRatingRecord.WeightInPounds = 2
+    objInternationalRatingRecord.MailType = MailTypes.Package
     'Countries for International Rating Information can be found online in the USPS UserID Development Guide in the rate calculators section
     'http://www.uspswebtools.com/USeTools/welcome.do
-    objInternationlRatingRecord.Country = "albania"
+    objInternationalRatingRecord.Country = "albania"
 
-    Return objInternationalService.RequestInternationalRates(objUSPSLicense, New InternationalRatingRecord() {objInternationlRatingRecord}, objLicenseManager, True)
+    Return objInternationalService.RequestInternationalRates(objUSPSLicense, New InternationalRatingRecord() {objInternationalRatingRecord}, objLicenseManager, True)
 
   End Function
 
   Public Function PreDefinedTestRequestInternationalRate2() As InternationalRatingResponse
 
-    Dim objInternationlRatingRecord As New InternationalRatingRecord
-    objInternationlRatingRecord.WeightInOunces = 1
-    objInternationlRatingRecord.MailType = MailTypes.PostcardsOrAerogrammes
+    Dim objInternationalRatingRecord As New InternationalRatingRecord
+    objInternationalRatingRecord.WeightInOunces = 1
+    objInternationalRatingRecord.MailType = MailTypes.PostcardsOrAerogrammes
     'Countries for International Rating Information can be found online in the USPS UserID Development Guide in the rate calculators section
     'http://www.uspswebtools.com/USeTools/welcome.do
-    objInternationlRatingRecord.Country = "algeria"
+    objInternationalRatingRecord.Country = "algeria"
 
-    Return objInternationalService.RequestInternationalRates(objUSPSLicense, New InternationalRatingRecord() {objInternationlRatingRecord}, objLicenseManager, True)
+    Return objInternationalService.RequestInternationalRates(objUSPSLicense, New InternationalRatingRecord() {objInternationalRatingRecord}, objLicenseManager, True)
 
   End Function
 
