@@ -132,8 +132,7 @@ Option Explicit On
     objDomesticRatingRecord1.ShipFromZip = "10022"
     objDomesticRatingRecord1.ConsigneeZip = "20008"
     objDomesticRatingRecord1.WeightInPounds = 10
-    ' CInt("5") is 5, so this record weighs 10 lb 5 oz.
-    objDomesticRatingRecord1.WeightInOunces = CInt("5")
+    objDomesticRatingRecord1.WeightInOunces = 5
     objDomesticRatingRecord1.PackageSize = PackageSizes.REGULAR
     ' Priority Mail in a flat-rate box.
     objDomesticRatingRecord1.ContainerType = ContainerTypes.FlatRateBox
@@ -148,7 +147,7 @@ Option Explicit On
     objDomesticRatingRecord2.ShipFromZip = "10022"
     objDomesticRatingRecord2.ConsigneeZip = "20008"
     objDomesticRatingRecord2.WeightInPounds = 10
-    objDomesticRatingRecord2.WeightInOunces = CInt("5")
+    objDomesticRatingRecord2.WeightInOunces = 5
     objDomesticRatingRecord2.PackageSize = PackageSizes.LARGE
     objDomesticRatingRecord2.MachinableFlag = True
     ' Asks for every service for a LARGE, machinable package.
