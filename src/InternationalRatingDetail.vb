@@ -42,7 +42,7 @@ Public Class InternationalRatingDetail
     ''' </summary>
     Public ReadOnly Property Postage() As Double
         Get
-            Return CDbl(PostageValue)
+            Return PostageValue
         End Get
     End Property
 
