@@ -23,7 +23,6 @@ Friend Class TransactionStatus
     MyBase.New()
     mblnIsError = False
     mobjSB = New System.Text.StringBuilder
-    mblnIsError = False
     mxmlXMLResponse = New XmlDocument
     mstrTransactionErrorMessage = ""
     mstrTransactionErrorCode = ""
