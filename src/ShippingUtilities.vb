@@ -23,8 +23,6 @@ Module ShippingUtilities
     Private Const EMAIL_PATTERN As String = "[A-Z0-9._%-]+@[A-Z0-9._%-]+\.[A-Z]{2,4}"
     Private Const PHONE_NUMBER_PATTERN As String = "^(\d{10})(?x)$"
 
-    Private PatternRegex As Regex
-
     Friend Proxy As ProxySettings = New ProxySettings
     ''' <summary>
     ''' Per-request timeout in milliseconds: 60000 is 60 seconds.
